@@ -379,22 +379,22 @@ Friend Class UpdateFrm
                                 LogIt.LogEntry("Renamed_File_" & (i + 1).ToString, NA_Dir & msg)
                             Else
                                 msg = NA_Dir & msg & "_old Error = " & err_flag.ToString
-                                LogIt.LogEntry("Failed_Rename_File_" & (i + 1).ToString, NA_Dir & msg)
+                                LogIt.LogEntry("Failed_Rename_File_" & (i + 1).ToString, msg)
                                 Exit Function
                             End If
                         Else
                             msg = NA_Dir & msg & "_old Error = " & err_flag.ToString
-                            LogIt.LogEntry("Failed_Deleting_File_" & (i + 1).ToString, NA_Dir & msg)
+                            LogIt.LogEntry("Failed_Deleting_File_" & (i + 1).ToString, msg)
                             Exit Function
                         End If
                     Else
                         msg = NA_Dir & "BackUp\" & msg & " Error = " & err_flag.ToString
-                        LogIt.LogEntry("Failed_BackUp_File_" & (i + 1).ToString, NA_Dir & msg)
+                        LogIt.LogEntry("Failed_BackUp_File_" & (i + 1).ToString, msg)
                         Exit Function
                     End If
                 Else
                     msg = NA_Dir & "BackUp\" & msg & " Error = " & err_flag.ToString
-                    LogIt.LogEntry("Failed_Removing_File_" & (i + 1).ToString, NA_Dir & "BackUp\" & msg)
+                    LogIt.LogEntry("Failed_Removing_File_" & (i + 1).ToString, msg)
                     Exit Function
                 End If
             Next i
