@@ -49,8 +49,9 @@ int WritePrivateProfileStringA(const char *section, const char *key, const char 
             if (in_section) cut = resume = next;
         } else if (in_section && *s && *s != '\r' && *s != '\n') {
             cut = resume = next;
+            if (strncasecmp(s, key, key_len) != 0) continue;
             for (end = s + key_len; *end == ' ' || *end == '\t'; end++) ;
-            if (strncasecmp(s, key, key_len) == 0 && *end == '=') {
+            if (*end == '=') {
                 cut = line;
                 break;
             }
