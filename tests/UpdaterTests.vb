@@ -28,6 +28,7 @@ Public Class UpdaterTests
             File.Copy("/bin/sleep", naMain)
             run.Start("/bin/chmod", "+x " & naMain).WaitForExit()
             run.Start(naMain, "60")
+            Threading.SpinWait.SpinUntil(Function() Process.GetProcessesByName("NA_Main").Length > 0, 10000)
             Dim updater As Process = run.Start()
             UpdaterRun.PressKey("Currently Running", "Return")
             UpdaterRun.AssertEnds(updater)
