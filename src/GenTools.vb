@@ -117,8 +117,10 @@ Module GenTools
             Dim key As Microsoft.Win32.RegistryKey
             key = Microsoft.Win32.Registry.CurrentUser.OpenSubKey("Software\Microsoft\Windows\CurrentVersion\Explorer\User Shell Folders", False)
             If key IsNot Nothing Then
-                fp = key.GetValue(typ).ToString
-                fp = fp.Replace("%UserProfile%", EnvPath)
+                Using key
+                    fp = key.GetValue(typ).ToString
+                    fp = fp.Replace("%UserProfile%", EnvPath)
+                End Using
             End If
         Catch ex As Exception
             fp = ""

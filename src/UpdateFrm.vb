@@ -89,10 +89,10 @@ Friend Class UpdateFrm
             If Not cur_dir.EndsWith("\") Then
                 cur_dir &= "\"
             End If
-            ' String.Replace is case-sensitive and removes these pieces anywhere in the path. For
-            ' example "C:\Proj\bin\Debug\" becomes "C:\Proj\", which is the folder searched for
-            ' update files.
-            cur_dir = cur_dir.Replace("\bin", "").Replace("\Debug", "").Replace("\Release", "")
+            ' String.Replace is case-sensitive and removes these folder names anywhere in the path.
+            ' For example "C:\Proj\bin\Debug\" becomes "C:\Proj\", which is the folder searched
+            ' for update files.
+            cur_dir = cur_dir.Replace("\bin\", "\").Replace("\Debug\", "\").Replace("\Release\", "\")
             NA_Dir = ""
             ' The registry path wins when NA_Main.exe is there. The fixed Program Files folder is
             ' tried only when it differs from that path, compared ignoring case, so the same
@@ -239,9 +239,9 @@ Friend Class UpdateFrm
     End Sub
 
     ''' <summary>
-    ''' Fills file_list with the names of update-folder files that are newer than the installed
-    ''' files of the same name. Any exception returns False, possibly after some names were already
-    ''' added.
+    ''' Empties file_list, then fills it with the names of update-folder files that are newer than
+    ''' the installed files of the same name. Any exception returns False, possibly after some names
+    ''' were already added.
     ''' </summary>
     Private Function Search_Files() As Boolean
         Dim upd_file As String = "", upd_part As String = "", chk_file As String = ""
@@ -252,6 +252,7 @@ Friend Class UpdateFrm
         Try
             ret_flag = False
             ctr = 0
+            file_list.Clear()
             Dim list As New List(Of String)
             ' This function searches the update directory for all files, then removes the
             ' directory path from the file name, and eliminates all the files that
@@ -320,6 +321,7 @@ Friend Class UpdateFrm
             End If
         Catch ex As Exception
             ret_flag = False
+            LogIt.LogNext("Aborting Search: Error=" & ex.Message)
         End Try
         Search_Files = ret_flag
     End Function
@@ -374,7 +376,7 @@ Friend Class UpdateFrm
                             End If
                             If (err_flag = 0) Then
                                 ' The mark is set whether or not a local file was present to
-                                ' rename.
+                                ' rename; RollBackFiles renames back only an "_old" that exists.
                                 rollback = RepChar(rollback, i, "1"c)
                                 LogIt.LogEntry("Renamed_File_" & (i + 1).ToString, NA_Dir & msg)
                             Else
@@ -409,8 +411,8 @@ Friend Class UpdateFrm
 
     ''' <summary>
     ''' Undoes every marked file and keeps going after individual failures. It returns True only if
-    ''' every undo step worked. A file marked "1" has its "_old" renamed back. A file marked "2"
-    ''' first has its new copy deleted. Files marked with a space are left alone.
+    ''' every undo step worked. A file marked "1" has its "_old", if there is one, renamed back. A
+    ''' file marked "2" first has its new copy deleted. Files marked with a space are left alone.
     ''' </summary>
     Private Function RollBackFiles(ByRef rollback As String) As Boolean
         Dim msg, a_char As String
@@ -426,7 +428,8 @@ Friend Class UpdateFrm
                 ' entry.
                 a_char = rollback.Substring(i, 1)
                 If a_char = "1" Then
-                    err_flag = Rename_Rpt(NA_Dir & msg & "_old", NA_Dir & msg)
+                    err_flag = 0
+                    If File.Exists(NA_Dir & msg & "_old") Then err_flag = Rename_Rpt(NA_Dir & msg & "_old", NA_Dir & msg)
                     If (err_flag = 0) Then
                         LogIt.LogEntry("RollBack_RenameFile_" & (i + 1).ToString, msg)
                     Else
@@ -437,7 +440,7 @@ Friend Class UpdateFrm
                 ElseIf a_char = "2" Then
                     err_flag = Kill_Rpt(NA_Dir & msg, False)
                     If (err_flag = 0) Then
-                        err_flag = Rename_Rpt(NA_Dir & msg & "_old", NA_Dir & msg)
+                        If File.Exists(NA_Dir & msg & "_old") Then err_flag = Rename_Rpt(NA_Dir & msg & "_old", NA_Dir & msg)
                         If (err_flag = 0) Then
                             LogIt.LogEntry("RollBack_RenameFile_" & (i + 1).ToString, msg)
                         Else

@@ -63,14 +63,17 @@ Public NotInheritable Class UpdaterRun
         Return ""
     End Function
 
-    ''' <summary>Answers the window whose title matches the pattern with a key, until it closes.</summary>
-    Public Shared Sub PressKey(pattern As String, key As String)
+    ''' <summary>
+    ''' Answers the window whose title matches the pattern with a key, until it closes or, when
+    ''' untilShown is given, until a window of that name is shown.
+    ''' </summary>
+    Public Shared Sub PressKey(pattern As String, key As String, Optional untilShown As String = Nothing)
         For tries As Integer = 1 To 10
             RunTool("xdotool", "key --window " & WaitWindow(pattern) & " " & key)
             Threading.Thread.Sleep(500)
-            If FindWindow(pattern).Length = 0 Then Return
+            If (FindWindow(If(untilShown, pattern)).Length > 0) = (untilShown IsNot Nothing) Then Return
         Next
-        Assert.Fail("The window " & pattern & " stays open")
+        Assert.Fail("The window " & pattern & " does not answer " & key)
     End Sub
 
     Private Shared Function FindWindow(pattern As String) As String

@@ -9,12 +9,14 @@ Public Class UpdaterTests
     Private Shared ReadOnly Newer As New Date(2024, 6, 1, 0, 0, 0, DateTimeKind.Utc)
 
     <Fact>
-    Public Sub Start_OpensTheWindow_AndASecondLaunchEndsIt()
+    Public Sub Start_OpensTheWindow_AndASecondLaunchEndsAlone()
         Using run As New UpdaterRun()
             run.Install()
             Dim first As Process = run.Start()
-            UpdaterRun.WaitWindow("^Nurse.s Aide \(XP\) Program Update$")
+            UpdaterRun.WaitWindow("^There were no updates found.")
             UpdaterRun.AssertEnds(run.Start())
+            Assert.False(first.WaitForExit(2000), "The first instance ended")
+            UpdaterRun.PressKey("^Nurse.s Aide \(XP\) Program Update$", "Escape")
             UpdaterRun.AssertEnds(first)
         End Using
     End Sub
@@ -82,6 +84,9 @@ Public Class UpdaterTests
             Assert.Contains("Zero_Length_File_", log)
             Assert.Matches("Replaced_File_\d=NA_Main.exe", log)
             Assert.Contains("Files replaced", log)
+            ' A second Update finds the new files in place and leaves the backups of the old ones.
+            UpdaterRun.PressKey("^Nurse.s Aide \(XP\) Program Update$", "alt+u", "^There were no updates found.")
+            Assert.Equal("old main", File.ReadAllText(inst & "BackUp/NA_Main.exe"))
         End Using
     End Sub
 
@@ -149,8 +154,8 @@ Public Class UpdaterTests
             UpdaterRun.Put(Path.Combine(run.InstallDir, order(1), order(1)), "in the way", Older)
             run.Start()
             UpdaterRun.PressKey("Error Copying File", "Return")
-            UpdaterRun.PressKey("Error Renaming File", "Return")
             UpdaterRun.WaitWindow("^Updates failed!")
+            UpdaterRun.WaitWindow("Restored to previous version.$")
             Assert.Equal("old", File.ReadAllText(Path.Combine(run.InstallDir, order(0))))
             Assert.False(File.Exists(Path.Combine(run.InstallDir, order(0) & "_old")))
             Dim log As String = run.LogText()

@@ -5,12 +5,13 @@ Namespace My
     Partial Friend Class MyApplication
 
         ''' <summary>
-        ''' Handles two application events: a further launch ends the process with End, and an
-        ''' unhandled exception is shown to the user and is also logged when LogIt exists.
+        ''' Handles two application events: a further launch leaves the running instance at its work
+        ''' and brings its window to the front, and an unhandled exception is shown to the user and
+        ''' is also logged when LogIt exists.
         ''' </summary>
         Private Sub MyApplication_StartupNextInstance(sender As Object, e As Microsoft.VisualBasic.ApplicationServices.StartupNextInstanceEventArgs) Handles Me.StartupNextInstance
             'Multiple instances "should not" be possible
-            End
+            e.BringToForeground = True
         End Sub
 
         Private Sub MyApplication_UnhandledException(sender As Object, e As Microsoft.VisualBasic.ApplicationServices.UnhandledExceptionEventArgs) Handles Me.UnhandledException
