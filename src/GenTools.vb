@@ -48,10 +48,10 @@ Module GenTools
                     "CD" = DetermineDriveType(to_fn) Then
                 'For backing up USF data files to a CD disk....
                 'Try to copy to drive path specified by one of the following special folders.
-                Dim spdldr As String = GetFolderPath("Local AppData").Trim()
-                If Not spdldr.EndsWith("\") Then spdldr &= "\"
-                spdldr &= "Microsoft\CD Burning\"
-                Return Copy_Rpt(from_fn, spdldr & to_fn.Substring(3), verbose, False)
+                Dim cd_burn_dir As String = GetFolderPath("Local AppData").Trim()
+                If Not cd_burn_dir.EndsWith("\") Then cd_burn_dir &= "\"
+                cd_burn_dir &= "Microsoft\CD Burning\"
+                Return Copy_Rpt(from_fn, cd_burn_dir & to_fn.Substring(3), verbose, False)
             Else
                 ret_val = 235464
                 msg = msg.Replace("XXX", "Drive not found")

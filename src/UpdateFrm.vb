@@ -165,7 +165,7 @@ Friend Class UpdateFrm
     ''' </summary>
     Private Sub cmd_Update_Click(ByVal eventSender As System.Object, ByVal eventArgs As System.EventArgs) Handles cmd_Update.Click
         Dim msg As String
-        Dim backup_ok As Boolean
+        Dim update_ok As Boolean
         Dim rollback As String
         LogIt.LogNext("Starting update process")
         cmd_Update.Enabled = False
@@ -201,7 +201,7 @@ Friend Class UpdateFrm
         ' One character per listed file, all spaces to start. For example, with three files where
         ' backup handles two and then fails, it ends as "11 ".
         rollback = Space(file_list.Count)
-        backup_ok = False
+        update_ok = False
         If Backup_Files(rollback) Then
             LogIt.LogNext("Files backed up")
             Delay(0.5)
@@ -211,7 +211,7 @@ Friend Class UpdateFrm
             If Replace_Files(rollback) Then
                 LogIt.LogNext("Files replaced")
                 Delay(0.5)
-                backup_ok = True
+                update_ok = True
                 cmd_Update.Enabled = True
                 cmd_Cancel.Text = "&Finish"
                 lbl_Msgs.ForeColor = Color.RoyalBlue
@@ -219,9 +219,9 @@ Friend Class UpdateFrm
                 ProgBar.Value = 100
             End If
         End If
-        ' backup_ok is set only when both backup and replace succeeded, so a failure in either
+        ' update_ok is set only when both backup and replace succeeded, so a failure in either
         ' step leads here.
-        If Not backup_ok Then
+        If Not update_ok Then
             ProgBar.Value = 0
             LogIt.LogNext("Rollback required")
             lbl_Msgs.ForeColor = Color.Red
