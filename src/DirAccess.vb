@@ -41,7 +41,7 @@ Module DirAccess
         Catch ex As IOException
             ' Only IOException is caught, so other failures, such as missing rights, reach the
             ' caller, and subfolders already processed keep their new rules.
-            Console.WriteLine("Exception {0}", ex.Message.ToString())
+            Console.WriteLine("Exception {0}", ex.Message)
         End Try
     End Sub
 

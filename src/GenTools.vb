@@ -71,7 +71,6 @@ Module GenTools
     ''' </summary>
     Public Function Delay(ByRef secs As Double) As Double
         Dim strt_t As DateTime = DateTime.Now
-        strt_t = DateTime.Now
 
         ' The value is negative, so the loop test moves the current time back by the delay. With
         ' secs = 0.5, dly_msecs is -500, and the loop ends once the current time minus 500 ms is
@@ -83,9 +82,7 @@ Module GenTools
             end_t = DateTime.Now
         Loop While strt_t >= end_t.AddMilliseconds(dly_msecs)
 
-        Dim tmSpan As System.TimeSpan
-        tmSpan = end_t.Subtract(strt_t)
-        Return CDbl(tmSpan.TotalMilliseconds * 0.001)
+        Return end_t.Subtract(strt_t).TotalMilliseconds * 0.001
     End Function
 
     Public Function GetDataDir() As String
@@ -174,7 +171,7 @@ Module GenTools
     ''' </summary>
     Public Function MakeDirectory(ByVal newDir As String) As Boolean
         Try
-            Dim di As IO.DirectoryInfo = IO.Directory.CreateDirectory(newDir)
+            IO.Directory.CreateDirectory(newDir)
             Return True
         Catch ex As Exception
         End Try
@@ -292,9 +289,9 @@ Module GenTools
                     If ret_val = 0 Then
                         ' Not verbose becomes Kill_Rpt's suppress flag, so a failed cleanup is
                         ' reported only in verbose mode.
-                        Dim err_code As Integer = Kill_Rpt(tmp_fn, Not verbose)
+                        Kill_Rpt(tmp_fn, Not verbose)
                     Else
-                        Dim err_code As Integer = Rename_Rpt(tmp_fn, old_fn, verbose)
+                        Rename_Rpt(tmp_fn, old_fn, verbose)
                     End If
                 End If
             End If

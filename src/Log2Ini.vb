@@ -31,7 +31,7 @@ Public Class Log2Ini
             If Not txtEntry.Contains(CRLF) Then
                 LogEntry(nxt_EntryName, txtPref & txtEntry)
             Else
-                Dim Chars As String, curStr As String, MultiLines() As String, cl_idx As Integer
+                Dim Chars As String, MultiLines() As String, cl_idx As Integer
                 Chars = "ABCDEFGHIJKLMNOPQRSTUVWXYZabcdefghijklmnopqrstuvwxyz"
                 ' Dropping every LF before splitting on CR turns each CR-LF pair into a single
                 ' break, so "a" CRLF "b" logged under number 3 gives Entry_3A = "a" and Entry_3B =

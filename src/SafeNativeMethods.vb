@@ -91,8 +91,7 @@ Module SafeNativeMethods
                                 ByRef Section As String, _
                                 ByRef Entry As String, _
                                 ByRef dflt As String) As String
-        Dim Ret_Str As String = ""
-        Ret_Str = Space(1024)
+        Dim Ret_Str As String = Space(1024)
         Dim sz As Integer = Ret_Str.Length
         If FileName.Length = 0 Then FileName = "C:\TempINI.INI"
         'Returns number of characters put in Ret_Str.
@@ -115,7 +114,6 @@ Module SafeNativeMethods
         'Returns a nonzero value if it succeeds; otherwise, it returns zero.
         If FileName.Length = 0 Then FileName = "C:\TempINI.INI"
         ' The API creates the file and the section when they do not exist yet.
-        Dim RetVal As Integer = WritePrivateProfileString(Section, Entry, Value, FileName)
-        Return RetVal
+        Return WritePrivateProfileString(Section, Entry, Value, FileName)
     End Function
 End Module
