@@ -8,5 +8,5 @@ Module Projstuf
     ''' <summary>
     ''' Carriage return and line feed, used to join the multi-line messages that GenTools shows.
     ''' </summary>
-    Public CRLF As String = Convert.ToChar(13) & Convert.ToChar(10)
+    Public CRLF As String = vbCrLf
 End Module

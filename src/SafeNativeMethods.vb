@@ -49,15 +49,15 @@ Module SafeNativeMethods
         Else
             Dim drv As String = drvLtrUp & ":\"
             Select Case GetDriveType(drv)
-                Case 2
+                Case IO.DriveType.Removable
                     Return "Removable"
-                Case 3
+                Case IO.DriveType.Fixed
                     Return "Fixed"
-                Case 4
+                Case IO.DriveType.Network
                     Return "Remote"
-                Case 5
+                Case IO.DriveType.CDRom
                     Return "CD"
-                Case 6
+                Case IO.DriveType.Ram
                     Return "RAM"
                 Case Else
                     Return "Unrecognized"
